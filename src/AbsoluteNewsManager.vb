@@ -1029,7 +1029,7 @@ Public Function sanitize(what as string) as string
 	sanitize = what
 End Function
 
-Public Overridable sub page_init()
+Public Overridable sub Page_Init()
 		whichlevel(0) = "Publisher"
 		whichlevel(1) = "Editor"
 		whichlevel(2) = "Administrator"
