@@ -627,7 +627,7 @@ Public Function isarticleeditable(articleid as integer , publisherid as integer,
   	
 		' Add Parameters to SPROC
 		myCommand.Parameters.AddWithValue("@articleid", articleid)
-		myCommand.Parameters.AddWithValue("@publisherid", publisherid)
+		myCommand.Parameters.AddWithValue("@publisherid", usrid)
  		
 		' Execute the SPROC
 		myConnection.Open()
