@@ -60,7 +60,7 @@ CREATE OR REPLACE VIEW articlelist AS
 --   subzones     not empty: the zones below those zones count too
 --   publisherid  the author; 0: any
 --   status       comma list of status numbers
---   fdate        posted on that day; stdate, edate: posted between them (either may be empty)
+--   fdate        posted on that day; stdate, edate: posted on or between those days (either may be empty)
 --   pdate        started on or before it; hdate: not expired by then
 --   h            a text the headline contains; tag: one of the article's tags
 --   featured     not empty: featured articles only
@@ -81,8 +81,8 @@ RETURNS SETOF articlelist LANGUAGE sql AS $$
     AND (xlaANMsp_load_articles.publisherid = '0' OR a.publisherid::text = xlaANMsp_load_articles.publisherid)
     AND (xlaANMsp_load_articles.status = '' OR a.status = ANY (string_to_array(replace(xlaANMsp_load_articles.status, ' ', ''), ',')::int[]))
     AND (fdate = '' OR a.posted::date = NULLIF(fdate, '')::date)
-    AND (stdate = '' OR a.posted >= NULLIF(stdate, '')::timestamp)
-    AND (edate = '' OR a.posted <= NULLIF(edate, '')::timestamp)
+    AND (stdate = '' OR a.posted::date >= NULLIF(stdate, '')::date)
+    AND (edate = '' OR a.posted::date <= NULLIF(edate, '')::date)
     AND (pdate = '' OR a.startdate <= NULLIF(pdate, '')::timestamp)
     AND (hdate = '' OR a.expiredate IS NULL OR a.expiredate > NULLIF(hdate, '')::timestamp)
     AND (h = '' OR strpos(lower(a.headline), lower(h)) > 0)
