@@ -32,6 +32,7 @@ Public Class PageHost : Inherits MarshalByRefObject
         Dim output As New StringWriter()
         Dim context As New HttpContext(New Request(query, output, cookie, referer))
         HttpContext.Current = context
+        ' Mono's pipeline calls this for every request; it makes Response.End abort the thread.
         GetType(HttpContext).GetMethod("BeginTimeoutPossible", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(context, Nothing)
         Dim ended = ""
         Try
