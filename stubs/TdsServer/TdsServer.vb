@@ -90,12 +90,12 @@ Module TdsServer
     Sub Rpc(message As Byte(), w As BinaryWriter)
         Dim r As New BinaryReader(New MemoryStream(message), Encoding.Unicode)
         r.ReadBytes(r.ReadInt32() - 4) ' ALL_HEADERS
-        Dim procedure As New String(r.ReadChars(r.ReadUInt16()))
+        Dim procedure = Identifier(New String(r.ReadChars(r.ReadUInt16())))
         r.ReadUInt16() ' option flags
         Dim command As New NpgsqlCommand()
         Dim arguments As New List(Of String)
         While r.BaseStream.Position < message.Length
-            Dim name = New String(r.ReadChars(r.ReadByte())).TrimStart("@"c)
+            Dim name = Identifier(New String(r.ReadChars(r.ReadByte())).TrimStart("@"c))
             r.ReadByte() ' status
             Dim value As Object = DBNull.Value
             Select Case r.ReadByte()
@@ -125,7 +125,6 @@ Module TdsServer
                 Case Else
                     Throw New NotSupportedException("Parameter @" & name & " has a type that is not served here")
             End Select
-            If Not Text.RegularExpressions.Regex.IsMatch(procedure & name, "^\w+$") Then Throw New ArgumentException("Bad name " & procedure & " " & name)
             arguments.Add(name & " => @" & name)
             command.Parameters.AddWithValue(name, value)
         End While
@@ -181,6 +180,12 @@ Module TdsServer
         w.Write(CByte(&H79)) : w.Write(0) ' RETURNSTATUS 0
         Done(w, &HFE, 0, 0)
     End Sub
+
+    ' The procedure's and parameters' names go into the SQL text, so they must be plain names.
+    Function Identifier(name As String) As String
+        If Not RegularExpressions.Regex.IsMatch(name, "^\w+$") Then Throw New ArgumentException("Not a plain name: " & name)
+        Return name
+    End Function
 
     Sub Done(w As BinaryWriter, token As Byte, status As Integer, rows As Long)
         w.Write(token) : w.Write(CUShort(status)) : w.Write(CUShort(0)) : w.Write(rows)
