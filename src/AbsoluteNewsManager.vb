@@ -714,12 +714,30 @@ Public Function getlevel() as integer
 		If NewlevelStr = "" or Not IsNumeric(NewlevelStr) or IsDBNull(NewlevelStr) Then
 			whichlevel = -1		
 		Else
-			whichlevel = Val(NewlevelStr)
+			' The level counts only where the stored login holds it, as in uservalidate: the browser may change the cookie.
+			Dim login as DataRow = storedlogin()
+			If Not login Is Nothing AndAlso login.Item("plevel") = Val(NewlevelStr) Then whichlevel = Val(NewlevelStr)
 		End If
 	
 	End If
 	
 	getlevel = whichlevel
+End Function
+
+' The stored login that the xlaANMadmin cookie names (publisherid, usr, pwd), as xlaANMsp_app_login finds it; Nothing when none matches.
+Public Function storedlogin() as DataRow
+	storedlogin = Nothing
+	If isuser() Then
+		Dim dt As DataTable = new DataTable()
+		Dim myCommand As SqlCommand = New SqlCommand("xlaANMsp_app_login", New SqlConnection(ConfigurationManager.AppSettings("xlaANMconnectionstr")))
+		myCommand.CommandType = CommandType.StoredProcedure
+		myCommand.Parameters.AddWithValue("@userid", getcookie("xlaANMadmin","publisherid"))
+		myCommand.Parameters.AddWithValue("@usr", getcookie("xlaANMadmin","usr"))
+		myCommand.Parameters.AddWithValue("@pwd", getcookie("xlaANMadmin","pwd"))
+		Dim adpt As SqlDataAdapter = new SqlDataAdapter(myCommand)
+		adpt.Fill(dt)
+		If dt.Rows.Count > 0 Then storedlogin = dt.Rows(0)
+	End If
 End Function
 
 Public Function isloggedin() as boolean
@@ -1039,7 +1057,9 @@ Public Overridable sub Page_Init()
 		whichstatus(4) ="Archived"
 		
 		usrid = getcookie("xlaANMadmin","publisherid")
-		usrpermissions = getcookie("xlaANMadmin", "permissions")
+		' The stored login's permissions, not the cookie's: the browser may change the cookie.
+		Dim login as DataRow = storedlogin()
+		If Not login Is Nothing Then usrpermissions = login.Item("permissions")
 		
 		connectionstr = ConfigurationManager.AppSettings("xlaANMconnectionstr")
 		

@@ -17,11 +17,11 @@ Public Class Jobs
             Assert.Equal(Format(CDate(p.newnow), "yyyy/MM/dd HH:mm"), p.todaydatetime)
             Assert.Equal({"Publisher", "Editor", "Administrator"}, p.whichlevel)
             Assert.Equal("Archived", p.whichstatus(4))
-            Assert.Equal("7", p.usrid)
-            Assert.Equal("news,users", p.usrpermissions)
+            Assert.Equal("1", p.usrid)
+            Assert.Equal("zones,users", p.usrpermissions) ' the stored login's, not the cookie's
             Assert.StartsWith("Data Source=127.0.0.1,1433;", p.connectionstr)
             Assert.Equal("articles/", p.articlesfolder)
-        End Sub, "xlaANMadmin=s=testseed&lvl=2&publisherid=7&permissions=news,users")
+        End Sub, "xlaANMadmin=s=testseed&lvl=2&publisherid=1&usr=admin&pwd=secret&permissions=news")
     End Sub
 
     <Fact> Sub Job02_settings_are_cached_saved_and_read_again()
@@ -79,9 +79,11 @@ Public Class Jobs
             Assert.True(p.isloggedin())
             Assert.True(p.isuser())
             Assert.True(p.haspermission("articles"))
-            Assert.False(p.haspermission("users"))
+            Assert.False(p.haspermission("users")) ' added to the cookie, not to the stored login
             Assert.True(p.haspermission("USERS", "zones,users"))
-        End Sub, "xlaANMadmin=s=testseed&lvl=1&permissions=articles")
+        End Sub, "xlaANMadmin=s=testseed&lvl=1&publisherid=2&usr=editor&pwd=secret&permissions=articles,users")
+        ' A level that the stored login does not hold
+        Assert.Equal("-1", PageHost.Run(Sub(p) p.Response.Write(p.getlevel()), "xlaANMadmin=s=testseed&lvl=2&publisherid=2&usr=editor&pwd=secret"))
     End Sub
 
     <Fact> Sub Job07_articles_are_listed_a_page_at_a_time()
