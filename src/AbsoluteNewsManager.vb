@@ -44,7 +44,7 @@ Public appversion as string = "anm61"
 
 	Public Function clean(h as string) as string
 		Dim sHeadline as string = ""
-		sHeadline = Regex.Replace(h, "[^a-z0-9]", "")
+		sHeadline = Regex.Replace(LCase(h), "[^a-z0-9]", "")
 		sHeadline = Left(sHeadline, 16)
 	  	clean = sHeadline
 	End Function
@@ -376,6 +376,8 @@ Public Sub sendmail(recipient as string, bccrecipient as string , senderemail as
       	mailconn.Host = appsettings.smtpserver
 	End If
 	mailconn.send(mailmsg)
+	mailmsg.Dispose()
+	mailconn.Dispose()
 End Sub
 
 Public Sub sendmail(recipient as string,  subject as string, message as string)
@@ -877,8 +879,8 @@ End Sub
 
 
 Public Function autosummary(what as string) as string
-	what = Regex.Replace(what, "<(.|\n)*?>", "")
 	what = Regex.Replace(what, "<(script|style)[^>]*?>(?:.|\n)*?</\s*\1\s*>", "")
+	what = Regex.Replace(what, "<(.|\n)*?>", "")
 	what = Regex.Replace(what, "</?[a-z][a-z0-9]*[^<>]*>", "")
 	
 	If Len(what) > appsettings.summarylen  Then

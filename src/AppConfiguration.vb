@@ -47,8 +47,11 @@ Public Class AppConfiguration
     Dim reader As StreamReader = File.OpenText(filename)
     Dim xms As XmlSerializer = New XmlSerializer(GetType(AppConfigurationData))
     Dim conf As Object
-    Conf = xms.Deserialize(reader)
-    reader.Close()
+    Try
+      Conf = xms.Deserialize(reader)
+    Finally
+      reader.Close()
+    End Try
 
     Return conf
   End Function
