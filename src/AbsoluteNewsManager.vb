@@ -606,7 +606,7 @@ Public Function isarticleeditable(articleid as integer , publisherid as integer,
 	isarticleeditable = false
 	Const ST_PENDING As Integer = 2
 
-	If publisherid - usrid = 0 Or lvl > 0 Then
+	If publisherid = usrid Or lvl > 0 Then
 		isarticleeditable = true
 	End if
 		
@@ -639,7 +639,7 @@ Public Function isarticleeditable(articleid as integer , publisherid as integer,
 	End if
 
 
-	If publisherid - usrid = 0 And whatstatus-ST_PENDING  = 0 Then
+	If publisherid = usrid And whatstatus = ST_PENDING Then
 		isarticleeditable = true
 	End if
 	
