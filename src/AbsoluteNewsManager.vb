@@ -665,21 +665,20 @@ Public Function haspermission(what as string) as boolean
 End Function
 
 Public Sub resizeimage(filepath as string, width as integer, height as integer)
-    Dim originalfilepath as string = filepath
 	Dim image As System.Drawing.Image
 	Dim thumbNail As System.Drawing.Bitmap
-	Dim whatextension as System.Drawing.Imaging.ImageFormat
+	Dim whatformat as System.Drawing.Imaging.ImageFormat
 		
-	image = System.Drawing.Image.FromFile(originalfilepath)
-	whatextension = image.RawFormat
+	image = System.Drawing.Image.FromFile(filepath)
+	whatformat = image.RawFormat
 
 	Dim bmp As New Bitmap(image, width, height)
-	thumbNail = New Bitmap(CType(bmp, System.Drawing.Image))
+	thumbNail = New Bitmap(bmp)
 	' Dispose of object
 	bmp.Dispose()
 	image.Dispose()
   
-	thumbNail.Save(originalfilepath, whatextension)
+	thumbNail.Save(filepath, whatformat)
 	thumbNail.Dispose()
 
 End Sub
