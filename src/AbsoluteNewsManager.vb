@@ -509,10 +509,10 @@ End Sub
 
 
 Public Function getpublisherphoto(publisherid as string) as string
-  Dim thumbnailfile as string = publisherid & ".gif"
+  Dim publisherfile as string = publisherid & ".gif"
 	Try
-		If System.IO.File.Exists(getpath("publishers/" & thumbnailfile)) Then
-			getpublisherphoto = appsettings.applicationurl & "publishers/" & thumbnailfile
+		If System.IO.File.Exists(getpath("publishers/" & publisherfile)) Then
+			getpublisherphoto = appsettings.applicationurl & "publishers/" & publisherfile
 		Else
 			getpublisherphoto = appsettings.applicationurl & "publishers/default.gif"
 		End If
