@@ -710,14 +710,14 @@ Public Function getlevel() as integer
 	Dim whichlevel as integer = -1
 	Dim token as string = getcookie("xlaANMadmin","s") & ""
 	If token = ConfigurationManager.AppSettings("xlaANMsecurityseed") Then
-		Dim NewlevelStr as string = getcookie("xlaANMadmin","lvl")
+		Dim mylevel as string = getcookie("xlaANMadmin","lvl")
 		
-		If NewlevelStr = "" or Not IsNumeric(NewlevelStr) or IsDBNull(NewlevelStr) Then
+		If mylevel = "" or Not IsNumeric(mylevel) or IsDBNull(mylevel) Then
 			whichlevel = -1		
 		Else
 			' The level counts only where the stored login holds it, as in uservalidate: the browser may change the cookie.
 			Dim login as DataRow = storedlogin()
-			If Not login Is Nothing AndAlso login.Item("plevel") = Val(NewlevelStr) Then whichlevel = Val(NewlevelStr)
+			If Not login Is Nothing AndAlso login.Item("plevel") = Val(mylevel) Then whichlevel = Val(mylevel)
 		End If
 	
 	End If
