@@ -48,7 +48,7 @@ Public Class AppConfiguration
     Dim xms As XmlSerializer = New XmlSerializer(GetType(AppConfigurationData))
     Dim conf As Object
     Try
-      Conf = xms.Deserialize(reader)
+      conf = xms.Deserialize(reader)
     Finally
       reader.Close()
     End Try
@@ -65,7 +65,6 @@ Public Class AppConfiguration
     Dim webContext As HttpContext = HttpContext.Current
     resetcache()
     Dim physicalPath As String = ""
-    Dim bakp As String = ""
     Dim xms As XmlSerializer = New XmlSerializer(GetType(AppConfigurationData))
     ' This must resolve the same path as Settings, so saves reach the file that is read.
     If Len(ConfigurationManager.AppSettings("xlaANMphysicalpath")) > 2 Then
@@ -85,9 +84,8 @@ Public Class AppConfiguration
     Catch
       Dim writer As StringWriter = New StringWriter()
       xms.Serialize(writer, data)
-      bakp = writer.ToString()
+      ret = writer.ToString()
       writer.Close()
-      ret = bakp
     End Try
     Return ret
   End Function
