@@ -197,12 +197,10 @@ Public Sub removecookie(cookiename as string)
 End Sub
 
 Public Sub _dosetcookie(cookiename as string, keypair as string, newvalue as string)
-	Dim iscreatecookie as boolean = false
     Dim  aCookie as System.Web.HttpCookie
     
 		If Request.Cookies(cookiename) is nothing Then
 			aCookie = new HttpCookie(cookiename)
-			iscreatecookie = true
 		Else
 			aCookie = Request.Cookies(cookiename)		
 		End If 
