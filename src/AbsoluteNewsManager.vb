@@ -568,7 +568,7 @@ Public Sub archivenow(what as string)
 			Dim archivedays as integer = 0
 			
 			If IsNumeric(appsettings.archivedays) Then
-				 archivedays= Val(appsettings.archivedays)
+				 archivedays= appsettings.archivedays
 			End If
 			
 			If archivedays > 0 Then
